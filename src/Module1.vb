@@ -87,11 +87,26 @@ Module Module1
             oCtrlSys(i).StartConn()
         Next
     End Sub
+    ''' <summary>
+    ''' Asks every read thread to stop and waits until each has ended.
+    ''' </summary>
     Public Sub StopConn()
         Dim i As Integer
+        Dim mOpenFinish As Boolean
         For i = 0 To NumDevice - 1
             oCtrlSys(i).StopConn()
         Next
+        Do
+            mOpenFinish = True
+            For j As Integer = 0 To NumDevice - 1
+                If oCtrlSys(j).CloseFinish = False Then
+                    mOpenFinish = False
+                    Threading.Thread.Sleep(1)
+                    Exit For
+                End If
+            Next
+            If mOpenFinish = True Then Exit Do
+        Loop
     End Sub
     Public gt1 As Long
 End Module

@@ -97,31 +97,19 @@ Module SubMain
         Dim rdb1(11) As Byte
         Dim rdb2(3) As Byte
         Dim retstr As String = ""
-        Dim mOpenFinish As Boolean
         Dim oTCP_IP As New cAxisController
         Do Until SysEnd
             Threading.Thread.Sleep(1)
-            ' The command area sits after the per-device blocks, at NumDevice * 1024. Two 255
-            ' bytes at +392 mean a command is waiting.
-            SMem._Read(rdb2, NumDevice * 1024 + 392, 2)
+            ' The command area sits after the per-device blocks, at NumDevice * offset_Ctrl. Two
+            ' 255 bytes at +392 mean a command is waiting.
+            SMem._Read(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + 392, 2)
             If rdb2(0) = 255 And rdb2(1) = 255 Then
-                SMem._Read(rdb2, NumDevice * 1024 + 388, 4)
+                SMem._Read(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + 388, 4)
                 ' Command code 1, 5 at +388 closes all connections and assigns a controller new
                 ' address data.
                 If rdb2(0) = 1 And rdb2(1) = 5 Then
                     '收到關閉connection命令
                     StopConn()
-                    Do
-                        mOpenFinish = True
-                        For j As Integer = 0 To NumDevice - 1
-                            If oCtrlSys(0).CloseFinish = False Then
-                                mOpenFinish = False
-                                Threading.Thread.Sleep(1)
-                                Exit For
-                            End If
-                        Next
-                        If mOpenFinish = True Then Exit Do
-                    Loop
                     Threading.Thread.Sleep(1500)
 
                     Dim rdi(3) As Byte
@@ -131,8 +119,8 @@ Module SubMain
                     Dim rdc(1) As Byte
                     ' The controller's current address is read from +416. The new IP, mask and
                     ' gateway follow as 12 bytes from +420.
-                    SMem._Read(rdi, NumDevice * 1024 + 416, 4)
-                    SMem._Read(rdb, NumDevice * 1024 + 420, 12)
+                    SMem._Read(rdi, NumDevice * oCtrlSys(0).offset_Ctrl + 416, 4)
+                    SMem._Read(rdb, NumDevice * oCtrlSys(0).offset_Ctrl + 420, 12)
                     ip2 = rdi(0) & "." & rdi(1) & "." & rdi(2) & "." & rdi(3)
                     ip1 = rdb(0) & "." & rdb(1) & "." & rdb(2) & "." & rdb(3)
                     If oTCP_IP.OpenTCP(ip2) Then
@@ -147,14 +135,30 @@ Module SubMain
                     End If
                     ' The result, 0,0 for success or 3,1 for failure, overwrites the 255,255 flag,
                     ' so the same command is not run again.
-                    SMem._Write(rdb2, NumDevice * 1024 + 392, 2)
+                    SMem._Write(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + 392, 2)
                     rdb2(0) = 0
                     rdb2(1) = 0
                     rdb2(2) = 0
                     rdb2(3) = 0
-                    SMem._Write(rdb2, NumDevice * 1024 + 388, 4)
+                    SMem._Write(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + 388, 4)
+                    SetGroup()
+                    StartConn()
                 End If
             End If
+            ' A controller that took a new address (sys command 3) ends its read thread: all links
+            ' stop, the new address is kept in the ini, and the links run again with it.
+            For k As Integer = 0 To NumDevice - 1
+                If oCtrlSys(k).ChangeIP = True Then
+                    StopConn()
+                    oCtrlSys(k).ChangeIP = False
+                    Dim d As Integer = oCtrlSys(k).ChangeInd
+                    Ini.WriteINIValue("Device" & d, "IP", DevIP(d, 0))
+                    Ini.WriteINIValue("Device" & d, "Mask", DevIP(d, 1))
+                    Ini.WriteINIValue("Device" & d, "GateWay", DevIP(d, 2))
+                    SetGroup()
+                    StartConn()
+                End If
+            Next
         Loop
     End Sub
 

@@ -144,7 +144,7 @@ Public Class cAxisController
 
     Public Function eShowMsg(ByVal Sts As Byte, ByRef reData() As Byte) As Boolean
         Dim stringCMD As String
-        stringCMD = CInt(cAxisController.CMD_Type.eSys).ToString("x2") + "-" + CInt(cAxisController.CMD_Sys.eWriteLog).ToString("x2")
+        stringCMD = CInt(cAxisController.CMD_Type.eSys).ToString("x2") + "-" + CInt(cAxisController.CMD_Sys.eShowMsg).ToString("x2")
         stringCMD = stringCMD + "-" + Sts.ToString("x2")
         Return SendCommand(stringCMD, reData, 2)
     End Function

@@ -252,6 +252,7 @@ Public Class cCtrlSys
         tReadData = New System.Threading.Thread(New ThreadStart(AddressOf ReadData))
 
         Me.bConnStop = False
+        Me.CloseFinish = False
         tReadData.Start()
 
     End Sub
@@ -1255,6 +1256,7 @@ Public Class cCtrlSys
                     End If
 
                     For x As Integer = 0 To 3
+                        FAxisInd = x
 
                         ' While the link is NG or Wait, axis commands are not decoded but answered
                         ' with 3,1, the same failure code the decoders use.
@@ -1270,7 +1272,6 @@ Public Class cCtrlSys
 
                         Else
 
-                            FAxisInd = x
                             cSMem._Read(ttData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.Resp, 2)
                             If ttData(0) = 255 And ttData(1) = 255 Then
                                 cSMem._Read(ttData, FCtrlSysInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.CMD, 4)

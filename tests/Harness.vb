@@ -81,6 +81,10 @@ Public Class Harness
         Map._Write(b, offset, b.Length)
     End Sub
 
+    Public Sub Fill(ByVal offset As Integer, ByVal len As Integer)
+        Put(offset, Enumerable.Repeat(CByte(238), len).ToArray())
+    End Sub
+
     Public Sub PutInt(ByVal offset As Integer, ByVal value As Integer)
         Put(offset, BitConverter.GetBytes(value))
     End Sub
@@ -92,14 +96,20 @@ Public Class Harness
     End Function
 
     ''' <summary>
-    ''' Writes a command (4 bytes at cmd, then 255,255 after it) and returns the answer that
-    ''' FAMC01 writes over the flag, checking that it cleared the command.
+    ''' Writes a command (4 bytes at cmd, then 255,255 after it) and returns its answer.
     ''' </summary>
     Public Function Command(ByVal cmd As Integer, ByVal b0 As Byte, ByVal code As Byte, ByVal arg As Byte, ByVal b3 As Byte) As Byte()
         Put(cmd, b0, code, arg, b3)
         Put(cmd + 4, 255, 255)
-        Assert.True(WaitUntil(Function() Me.Get(cmd + 4, 2)(0) <> 255, 20), "no answer")
-        Assert.Equal(New Byte(3) {}, Me.Get(cmd, 4))
+        Return Answer(cmd)
+    End Function
+
+    ''' <summary>
+    ''' FAMC01 writes the answer over the flag and then clears the command, so a cleared command
+    ''' has its whole answer in place.
+    ''' </summary>
+    Public Function Answer(ByVal cmd As Integer) As Byte()
+        Assert.True(WaitUntil(Function() Me.Get(cmd, 4).All(Function(b) b = 0), 20), "no answer")
         Return Me.Get(cmd + 4, 2)
     End Function
 
@@ -123,10 +133,11 @@ Public Class Harness
     End Function
 
     ''' <summary>
-    ''' Bytes of a value, low byte first, as "-"-prefixed hex (4 bytes, or 2 for a UShort).
+    ''' Bytes, or a value's bytes low byte first, as "-"-prefixed hex (4 bytes, or 2 for a UShort).
     ''' </summary>
     Public Shared Function H(ByVal value As Object) As String
-        Return "-" & BitConverter.ToString(BitConverter.GetBytes(value)).ToLower()
+        If Not TypeOf value Is Byte() Then value = BitConverter.GetBytes(value)
+        Return "-" & BitConverter.ToString(value).ToLower()
     End Function
 
     Public Sub Sent(ByVal r As Runner, ByVal hex As String)

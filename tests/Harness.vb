@@ -50,6 +50,52 @@ Public Class Harness
         End Sub
     End Class
 
+    ''' <summary>
+    ''' A misbehaving controller on port 8888 of ip: it answers each read with Reply (nothing while
+    ''' Reply is Nothing) and keeps what it received as hex.
+    ''' </summary>
+    Public Class Peer
+        Public Reply() As Byte
+        Public Received As String = ""
+        Private Listener As TcpListener
+
+        Sub New(ByVal ip As String, ByVal answer() As Byte)
+            Reply = answer
+            Listener = New TcpListener(IPAddress.Parse(ip), 8888)
+            Listener.Start()
+            Dim t As New Threading.Thread(AddressOf Serve)
+            t.IsBackground = True
+            t.Start()
+        End Sub
+
+        Private Sub Serve()
+            Dim b(4095) As Byte
+            Dim n As Integer
+            Try
+                Dim s As Socket = Listener.AcceptSocket()
+                s.Blocking = True
+                Do
+                    n = s.Receive(b)
+                    If n = 0 Then Exit Do
+                    Received &= H(b.Take(n).ToArray())
+                    If Reply IsNot Nothing Then s.Send(Reply)
+                Loop
+            Catch ex As SocketException
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' How often the frame (hex without its checksum) was received.
+        ''' </summary>
+        Public Function Count(ByVal hex As String) As Integer
+            Return Text.RegularExpressions.Regex.Matches(Received, "-" & Frame(hex) & "(?=-|$)").Count
+        End Function
+
+        Public Sub [Stop]()
+            Listener.Stop()
+        End Sub
+    End Class
+
     Public Function Stub(ByVal ip As String) As Runner
         Dim r As New Runner(Dir & "ControllerStub.exe", ip)
         Started.Add(r)

@@ -71,8 +71,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub FailedCallsAreAnswered31AndMarkTheLinkNG()
-        Dim silent As New TcpListener(IPAddress.Parse("127.0.0.1"), 8888)
-        silent.Start()
+        Dim silent As New Peer("127.0.0.1", Nothing)
         Try
             Put(90, 2, 1, 1, 0)
             Put(94, 255, 255)

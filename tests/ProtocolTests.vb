@@ -22,41 +22,35 @@ Public Class ProtocolTests
 
     <Fact>
     Public Sub ErrorPairsShortRepliesAndSilenceAreHandled()
-        Dim l As New TcpListener(IPAddress.Parse("127.0.0.8"), 8888)
+        Dim p As New Peer("127.0.0.8", {5, 7, 12})
         Dim c As New cAxisController
         Dim r(5) As Byte
-        Dim frames As Integer = 0
-        Dim reply() As Byte = {5, 7, 12}
-        l.Start()
-        Assert.True(c.OpenTCP("127.0.0.8"))
-        Dim peer As Socket = l.AcceptSocket()
-        peer.Blocking = True
-        Dim t As New Threading.Thread(Sub()
-                                          Dim b(1023) As Byte
-                                          Try
-                                              Do While peer.Receive(b) > 0
-                                                  frames += 1
-                                                  If reply IsNot Nothing Then peer.Send(reply)
-                                              Loop
-                                          Catch ex As SocketException
-                                          End Try
-                                      End Sub)
-        t.IsBackground = True
-        t.Start()
         Try
+            Assert.True(c.OpenTCP("127.0.0.8"))
             Assert.True(c.GetAppVer(r))
             Assert.Equal(New Byte() {5, 7}, r.Take(2))
-            reply = {0, 0, 0}
-            frames = 0
+            p.Reply = {0, 0, 0}
             c.iReTryMax = 2
             Assert.True(c.GetAppVer(r))
             Assert.Equal(New Byte() {3, 2}, r.Take(2))
-            Assert.Equal(3, frames)
-            reply = Nothing
+            Assert.Equal(4, p.Count("01-02"))
+            p.Reply = Nothing
             Assert.False(c.GetAppVer(r))
         Finally
-            peer.Close()
-            l.Stop()
+            c.CloseTCP()
+            p.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub IniRetryFallsBackToOneAndShortRepliesAreAnswered32()
+        Dim p As New Peer("127.0.0.1", {0, 0, 0})
+        Try
+            Famc("[Device0]" & vbLf & "IP=127.0.0.1" & vbLf & "[Sys]" & vbLf & "TimeOut=x" & vbLf & "Retry=x" & vbLf)
+            Assert.Equal(New Byte() {3, 2}, Sys(0, 53))
+            Assert.Equal(2, p.Count("01-35"))
+        Finally
+            p.Stop()
         End Try
     End Sub
 End Class

@@ -75,7 +75,7 @@ ByVal dwNumberOfBytesToMap As UInteger) As IntPtr
             m_pwData = MapViewOfFile(m_hSharedMemoryFile, _
                         FILE_MAP_WRITE, 0, 0, lngSize)
 
-            Return (True)
+            Return (m_pwData <> IntPtr.Zero)
         Catch ex As Exception
             Return (False)
         End Try
@@ -86,7 +86,7 @@ ByVal dwNumberOfBytesToMap As UInteger) As IntPtr
             m_hSharedMemoryFile = OpenFileMapping(FILE_MAP_WRITE, False, strName)
             m_pwData = MapViewOfFile(m_hSharedMemoryFile, FILE_MAP_WRITE, 0, 0, _
                 Convert.ToUInt32(lngSize))
-            Return (True)
+            Return (m_pwData <> IntPtr.Zero)
         Catch ex As Exception
             Return (False)
         End Try

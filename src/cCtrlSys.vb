@@ -450,7 +450,7 @@ Public Class cCtrlSys
 
         If Data(0) = 1 Then
 
-            oAxisCtrl(FCtrlSysInd).GetAppVer(TempData)
+            If oAxisCtrl(FCtrlSysInd).GetAppVer(TempData) = False Then Return False
             ' The reply carries the two response bytes first, then the 4 version bytes.
             Array.Copy(TempData, 2, APPVer, 0, 4)
 

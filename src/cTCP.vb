@@ -72,6 +72,7 @@ Public Class cTCP
         Next
         msend(msend.Length - 1) = GetCRC(msend, msend.Length - 1)
         iRespLen = RespLen + 1
+        bResp = False
         Try
             ClearBuffer()
             Dim rLen As Integer = 0

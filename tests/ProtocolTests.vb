@@ -22,18 +22,23 @@ Public Class ProtocolTests
 
     <Fact>
     Public Sub ErrorPairsShortRepliesAndSilenceAreHandled()
-        Dim p As New Peer("127.0.0.8", {5, 7, 12})
+        Dim p As New Peer("127.0.0.8", {0, 0, 1, 2, 3, 4, 10})
         Dim c As New cAxisController
         Dim r(5) As Byte
         Try
             Assert.True(c.OpenTCP("127.0.0.8"))
+            Assert.True(c.GetAppVer(r))
+            Assert.Equal(New Byte() {0, 0, 1, 2, 3, 4}, r)
+            p.Reply = {0, 0, 9, 9, 9, 9, 0}
+            Assert.False(c.GetAppVer(r))
+            p.Reply = {5, 7, 12}
             Assert.True(c.GetAppVer(r))
             Assert.Equal(New Byte() {5, 7}, r.Take(2))
             p.Reply = {0, 0, 0}
             c.iReTryMax = 2
             Assert.True(c.GetAppVer(r))
             Assert.Equal(New Byte() {3, 2}, r.Take(2))
-            Assert.Equal(4, p.Count("01-02"))
+            Assert.Equal(6, p.Count("01-02"))
             p.Reply = Nothing
             Assert.False(c.GetAppVer(r))
         Finally

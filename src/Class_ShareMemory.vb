@@ -70,8 +70,8 @@ ByVal dwNumberOfBytesToMap As UInteger) As IntPtr
 
         Try
             m_hSharedMemoryFile = CreateFileMapping(INVALID_HANDLE_VALUE, IntPtr.Zero _
-            , Convert.ToUInt32(PAGE_READWRITE), 0, _
-            Convert.ToUInt32(lngSize), strName)
+            , PAGE_READWRITE, 0, _
+            lngSize, strName)
             m_pwData = MapViewOfFile(m_hSharedMemoryFile, _
                         FILE_MAP_WRITE, 0, 0, lngSize)
 
@@ -85,7 +85,7 @@ ByVal dwNumberOfBytesToMap As UInteger) As IntPtr
         Try
             m_hSharedMemoryFile = OpenFileMapping(FILE_MAP_WRITE, False, strName)
             m_pwData = MapViewOfFile(m_hSharedMemoryFile, FILE_MAP_WRITE, 0, 0, _
-                Convert.ToUInt32(lngSize))
+                lngSize)
             Return (m_pwData <> IntPtr.Zero)
         Catch ex As Exception
             Return (False)
@@ -96,7 +96,7 @@ ByVal dwNumberOfBytesToMap As UInteger) As IntPtr
         Dim Pnt As IntPtr
         Try
 
-            Pnt = CType(New IntPtr(CType(m_pwData, IntPtr).ToInt64 + offset), IntPtr)
+            Pnt = New IntPtr(m_pwData.ToInt64 + offset)
             Marshal.Copy(bytData, 0, Pnt, _len)
             Return True
         Catch ex As Exception
@@ -110,7 +110,7 @@ ByVal dwNumberOfBytesToMap As UInteger) As IntPtr
 
         Try
 
-            Pnt = CType(New IntPtr(CType(m_pwData, IntPtr).ToInt64 + offset), IntPtr)
+            Pnt = New IntPtr(m_pwData.ToInt64 + offset)
             Marshal.Copy(Pnt, bytData, 0, _len)
 
             Return True

@@ -94,9 +94,7 @@ Module SubMain
         SMem._Write(ver, (0 * oCtrlSys(0).offset_Ctrl) + 388, 4)
         ' 10000 ticks make one millisecond.
         Console.Write("Ini time:{0}" & vbCrLf, (Now.Ticks - gt1) / 10000)
-        Dim rdb1(11) As Byte
         Dim rdb2(3) As Byte
-        Dim retstr As String = ""
         Dim oTCP_IP As New cAxisController
         Do Until SysEnd
             Threading.Thread.Sleep(1)
@@ -115,14 +113,12 @@ Module SubMain
                     Dim rdi(3) As Byte
                     Dim rdb(11) As Byte
                     Dim ip2 As String
-                    Dim ip1 As String
                     Dim rdc(1) As Byte
                     ' The controller's current address is read from +416. The new IP, mask and
                     ' gateway follow as 12 bytes from +420.
                     SMem._Read(rdi, NumDevice * oCtrlSys(0).offset_Ctrl + 416, 4)
                     SMem._Read(rdb, NumDevice * oCtrlSys(0).offset_Ctrl + 420, 12)
                     ip2 = rdi(0) & "." & rdi(1) & "." & rdi(2) & "." & rdi(3)
-                    ip1 = rdb(0) & "." & rdb(1) & "." & rdb(2) & "." & rdb(3)
                     If oTCP_IP.OpenTCP(ip2) Then
                         oTCP_IP.SetIP(rdb, rdc)
                         oTCP_IP.CloseTCP()

@@ -264,10 +264,7 @@ Public Class cCtrlSys
     End Sub
 
     Public Function AxisCtrlConn(ByVal ind As Integer, ByRef Err As String) As Boolean
-        Dim Flag As Boolean = True
-        Flag = oAxisCtrl(ind).OpenTCP(sCtrlIP(ind, 0))
-
-        Return Flag
+        Return oAxisCtrl(ind).OpenTCP(sCtrlIP(ind, 0))
     End Function
 
     Public Function AxisCtrlDisConn(ByVal ind As Integer) As Boolean
@@ -313,12 +310,12 @@ Public Class cCtrlSys
                 DevChangeIPData(FCtrlSysInd, i) = Data(i)
             Next
 
-            sIP = CInt(Data(0)) & "." & CInt(Data(1)) & "." & _
-                    CInt(Data(2)) & "." & CInt(Data(3))
-            sMask = CInt(Data(4)) & "." & CInt(Data(5)) & "." & _
-                    CInt(Data(6)) & "." & CInt(Data(7))
-            sGateWay = CInt(Data(8)) & "." & CInt(Data(9)) & "." & _
-                    CInt(Data(10)) & "." & CInt(Data(11))
+            sIP = Data(0) & "." & Data(1) & "." & _
+                    Data(2) & "." & Data(3)
+            sMask = Data(4) & "." & Data(5) & "." & _
+                    Data(6) & "." & Data(7)
+            sGateWay = Data(8) & "." & Data(9) & "." & _
+                    Data(10) & "." & Data(11)
 
             ' ChangeIP is raised only when the result differs from the configured values, and that
             ' flag ends the read loop.
@@ -347,7 +344,6 @@ Public Class cCtrlSys
 
     Public Function FGetAxisSts2(ByVal CI As Byte) As Boolean
         Dim ttData(114) As Byte
-        Dim Data As Byte = 2
         Dim Flag As Boolean = False
         Dim SendData(111) As Byte
         Dim OKData() As Byte = {0, 0}
@@ -409,7 +405,6 @@ Public Class cCtrlSys
     End Function
     Public Function FGetAxisSts() As Boolean
         Dim ttData(114) As Byte
-        Dim Data As Byte = 2
         Dim Flag As Boolean = False
         Dim SendData(111) As Byte
 
@@ -471,7 +466,6 @@ Public Class cCtrlSys
 
     Public Function FGetWR23() As Boolean
         Dim ttData(18) As Byte
-        Dim Data As Byte = 2
         Dim Flag As Boolean = False
         Dim SendData(15) As Byte
 
@@ -519,7 +513,6 @@ Public Class cCtrlSys
 
     Public Function FGetAllVer() As Boolean
         Dim ttData(36) As Byte
-        Dim Data As Byte = 2
         Dim Flag As Boolean = False
         Dim SendData(34) As Byte
 
@@ -759,7 +752,6 @@ Public Class cCtrlSys
         Dim JK As UInt32
         Dim DJ As UInt32
 
-        Dim Flag As Boolean = False
         Dim Type As Byte = 0
         Dim SelectData As Byte
         Dim InpAxis1 As Byte
@@ -857,7 +849,6 @@ Public Class cCtrlSys
         Dim JK As UInt32
         Dim DJ As UInt32
 
-        Dim Flag As Boolean = False
         Dim Type As Byte = 0
         Dim SelectData As Byte
         Dim InpAxis1 As Byte
@@ -894,7 +885,6 @@ Public Class cCtrlSys
         Dim ttData(5) As Byte
         Dim InpAxis As Byte
         Dim SelectType As Byte
-        Dim Data As Byte = 2
         Dim Flag As Boolean = False
         Dim SendData(3) As Byte
 
@@ -981,7 +971,6 @@ Public Class cCtrlSys
     Public Function FGetSingleAxisSts() As Boolean
         Dim ttData(114) As Byte
         Dim SendData(11) As Byte
-        Dim Data As Byte = 2
         Dim Flag As Boolean = False
 
 

@@ -37,7 +37,7 @@ Public Class cTCP
             If My.Computer.Network.Ping(IP) = False Then
                 Return False
             End If
-            Dim result As IAsyncResult = Server.BeginConnect(CType(Serverhost, EndPoint), Nothing, Nothing)
+            Dim result As IAsyncResult = Server.BeginConnect(Serverhost, Nothing, Nothing)
             sconn = result.AsyncWaitHandle.WaitOne(20, True)
             If sconn = False Then
                 Return False
@@ -135,9 +135,7 @@ Public Class cTCP
                                 Array.Copy(tmpRData, byReadData, tmpRData.Length)
                             End If
 
-                            Dim ct As Byte = 0
-                            ct = GetCRC(byReadData, byReadData.Length - 1)
-                            If byReadData(byReadData.Length - 1) = ct Then
+                            If byReadData(byReadData.Length - 1) = GetCRC(byReadData, byReadData.Length - 1) Then
                                 ReDim RespData(byReadData.Length - 2)
                                 Array.Copy(byReadData, RespData, byReadData.Length - 1)
                                 bResp = True
@@ -151,7 +149,6 @@ Public Class cTCP
                         End If
                     End If
                 Catch ex As Exception
-                    Dim em As String = ex.Message
                     Exit Do
                 End Try
             Loop

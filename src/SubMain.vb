@@ -38,7 +38,7 @@ Module SubMain
         Next
         For i4 = 0 To 3
             '寫入版本號於共享記憶體
-            SMem._Write(ver, (i4 * oCtrlSys(i4).offset_Ctrl) + 384, 4)
+            SMem._Write(ver, (i4 * oCtrlSys(i4).offset_Ctrl) + cCtrlSys.SysDataInd.APPVer, 4)
         Next
 
         For I As Integer = 0 To NumDevice - 1
@@ -50,14 +50,14 @@ Module SubMain
                     ver(i4) = vers(i4)
                 Next
                 '寫入Ｉp至共享記憶體
-                SMem._Write(ver, (I * oCtrlSys(I).offset_Ctrl) + 420, 4)
+                SMem._Write(ver, (I * oCtrlSys(I).offset_Ctrl) + cCtrlSys.SysDataInd.ARM_IP, 4)
                 If Not DevIP(I, 1) = "" Then
                     vers = DevIP(I, 1).Split(".")
                     For i4 = 0 To 3
                         ver(i4) = vers(i4)
                     Next
                     '寫入mask
-                    SMem._Write(ver, (I * oCtrlSys(I).offset_Ctrl) + 420 + 4, 4)
+                    SMem._Write(ver, (I * oCtrlSys(I).offset_Ctrl) + cCtrlSys.SysDataInd.ARM_IP + 4, 4)
                 End If
                 If Not DevIP(I, 2) = "" Then
                     vers = DevIP(I, 2).Split(".")
@@ -65,7 +65,7 @@ Module SubMain
                         ver(i4) = vers(i4)
                     Next
                     '寫入GateWay
-                    SMem._Write(ver, (I * oCtrlSys(I).offset_Ctrl) + 420 + 8, 4)
+                    SMem._Write(ver, (I * oCtrlSys(I).offset_Ctrl) + cCtrlSys.SysDataInd.ARM_IP + 8, 4)
                 End If
             End If
         Next
@@ -91,18 +91,17 @@ Module SubMain
             ver(i4) = 255
         Next
         ' Four 255 bytes at +388 of the first block signal that startup is complete.
-        SMem._Write(ver, (0 * oCtrlSys(0).offset_Ctrl) + 388, 4)
-        ' 10000 ticks make one millisecond.
-        Console.Write("Ini time:{0}" & vbCrLf, (Now.Ticks - gt1) / 10000)
+        SMem._Write(ver, cCtrlSys.SysDataInd.CMD, 4)
+        Console.Write("Ini time:{0}" & vbCrLf, (Now.Ticks - gt1) / TimeSpan.TicksPerMillisecond)
         Dim rdb2(3) As Byte
         Dim oTCP_IP As New cAxisController
         Do Until SysEnd
             Threading.Thread.Sleep(1)
             ' The command area sits after the per-device blocks, at NumDevice * offset_Ctrl. Two
             ' 255 bytes at +392 mean a command is waiting.
-            SMem._Read(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + 392, 2)
+            SMem._Read(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + cCtrlSys.SysDataInd.Resp, 2)
             If rdb2(0) = 255 And rdb2(1) = 255 Then
-                SMem._Read(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + 388, 4)
+                SMem._Read(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + cCtrlSys.SysDataInd.CMD, 4)
                 ' Command code 1, 5 at +388 closes all connections and assigns a controller new
                 ' address data.
                 If rdb2(0) = 1 And rdb2(1) = 5 Then
@@ -117,7 +116,7 @@ Module SubMain
                     ' The controller's current address is read from +416. The new IP, mask and
                     ' gateway follow as 12 bytes from +420.
                     SMem._Read(rdi, NumDevice * oCtrlSys(0).offset_Ctrl + 416, 4)
-                    SMem._Read(rdb, NumDevice * oCtrlSys(0).offset_Ctrl + 420, 12)
+                    SMem._Read(rdb, NumDevice * oCtrlSys(0).offset_Ctrl + cCtrlSys.SysDataInd.ARM_IP, 12)
                     ip2 = rdi(0) & "." & rdi(1) & "." & rdi(2) & "." & rdi(3)
                     If oTCP_IP.OpenTCP(ip2) Then
                         oTCP_IP.SetIP(rdb, rdc)
@@ -131,12 +130,12 @@ Module SubMain
                     End If
                     ' The result, 0,0 for success or 3,1 for failure, overwrites the 255,255 flag,
                     ' so the same command is not run again.
-                    SMem._Write(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + 392, 2)
+                    SMem._Write(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + cCtrlSys.SysDataInd.Resp, 2)
                     rdb2(0) = 0
                     rdb2(1) = 0
                     rdb2(2) = 0
                     rdb2(3) = 0
-                    SMem._Write(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + 388, 4)
+                    SMem._Write(rdb2, NumDevice * oCtrlSys(0).offset_Ctrl + cCtrlSys.SysDataInd.CMD, 4)
                     SetGroup()
                     StartConn()
                 End If

@@ -9,14 +9,14 @@ Public Class cCtrlSys
     ''' shared by all controllers.
     ''' </summary>
     Public cSMem As Class_ShareMemory = New Class_ShareMemory("SMPMemMap", (1312 * (NumDevice + 1)) + 2048)
-    Public offset_Axis As Int16 = 65 + 31
+    Public offset_Axis As Int16 = 96
     ''' <summary>
     ''' Each controller owns a 1312-byte block, and each axis a 96-byte block inside it; four axis
     ''' blocks (4 * 96 = 384) end exactly where SysDataInd.APPVer starts. Multiplied by a Byte
     ''' index, the product stays Int16, so FACInd * offset_Ctrl fits only up to index 24 (24 * 1312
     ''' = 31488); index 25 would give 32800 and overflow.
     ''' </summary>
-    Public offset_Ctrl As Int16 = 1280 + 32
+    Public offset_Ctrl As Int16 = 1312
     Public oAxisCtrl(NumDevice - 1) As cAxisController
     ''' <summary>
     ''' Columns hold 0 IP, 1 mask, 2 gateway, 3 link state ("", "OK", "NG" or "Wait") and 4 the
@@ -361,7 +361,7 @@ Public Class cCtrlSys
                 ' Status records go into a ring of six 112-byte slots starting at 640; 640 + 6 *
                 ' 112 = 1312, so the ring exactly fills the rest of the controller block. The slot
                 ' written is CIPollingDataLInd, and both indexes are then published at Ind1.
-                cSMem._Write(SendData, FACInd * offset_Ctrl + 640 + CIPollingDataLInd(CI) * 112, 112)
+                cSMem._Write(SendData, FACInd * offset_Ctrl + SysDataInd.AxisAllData0 + CIPollingDataLInd(CI) * 112, 112)
                 ttData(0) = CIPollingDataInd(CI)
                 ttData(1) = CIPollingDataLInd(CI)
                 cSMem._Write(ttData, FACInd * offset_Ctrl + SysDataInd.Ind1, 2)
@@ -422,13 +422,13 @@ Public Class cCtrlSys
                 Array.Copy(ttData, 2, SendData, 0, 112)
                 ' Only 54 of the 112 copied bytes are written, covering 448 to 501, which stops
                 ' just short of FileInd at 502.
-                cSMem._Write(SendData, FACInd * offset_Ctrl + 448, 54)
+                cSMem._Write(SendData, FACInd * offset_Ctrl + SysDataInd.AxisAllData, 54)
 
                 Dim Data2(47) As Byte
                 ' The last 48 status bytes (ttData 66 to 113) go to 560 to 607, past the version
                 ' fields that begin at 516.
                 Array.Copy(ttData, 112 + 2 - 48, Data2, 0, 48)
-                cSMem._Write(Data2, FACInd * offset_Ctrl + 448 + 112, 48)
+                cSMem._Write(Data2, FACInd * offset_Ctrl + SysDataInd.AxisAllData + 112, 48)
             End If
         End If
         FGetAxisSts = (Flag)
@@ -537,7 +537,7 @@ Public Class cCtrlSys
 
         ' Start, Data and End serve both the application and the OS update; FCMDType is 0 for the
         ' application codes (200 to 202) and 1 for the OS codes (203 to 205).
-        FCMDType = CByte(IIf(FCMDData(1) = 200, 0, 1))
+        FCMDType = CByte(IIf(FCMDData(1) = eSys.UpDateApplication_Start, 0, 1))
         cSMem._Read(FRData, FACInd * offset_Ctrl + SysDataInd.FileLen, 4)
         Dim dwLen As UInt32 = BitConverter.ToUInt32(FRData, 0)
 
@@ -548,7 +548,7 @@ Public Class cCtrlSys
     Public Function UpDateApplication_Data() As Object
         Dim FileData() As Byte
 
-        FCMDType = CByte(IIf(FCMDData(1) = 201, 0, 1))
+        FCMDType = CByte(IIf(FCMDData(1) = eSys.UpDateApplication_Data, 0, 1))
         cSMem._Read(FRData, FACInd * offset_Ctrl + SysDataInd.FileLen, 4)
 
         Dim FCMDLen As Integer = BitConverter.ToUInt32(FRData, 0)
@@ -569,7 +569,7 @@ Public Class cCtrlSys
 
     Public Function UpDateApplication_End() As Object
 
-        FCMDType = CByte(IIf(FCMDData(1) = 202, 0, 1))
+        FCMDType = CByte(IIf(FCMDData(1) = eSys.UpDateApplication_End, 0, 1))
         Return oAxisCtrl(FCtrlSysInd).SendFileEnd(FCMDType, oAxisCtrl(FCtrlSysInd).Resp)
 
     End Function
@@ -1000,7 +1000,7 @@ Public Class cCtrlSys
         Dim Flag As Boolean = True
         Dim i As Integer
 
-        If FCMDData(0) = 1 Then
+        If FCMDData(0) = eCmd.Sys Then
             Select Case (FCMDData(1))
 
                 Case eSys.StartSys
@@ -1044,7 +1044,7 @@ Public Class cCtrlSys
                     Flag = (FCloseTCP())
 
             End Select
-        ElseIf FCMDData(0) = 2 Then
+        ElseIf FCMDData(0) = eCmd.Axis Then
 
         End If
         ' Leaving here skips the response, so Resp and CMD stay as the client wrote them, and
@@ -1085,10 +1085,10 @@ Public Class cCtrlSys
 
         ' A first byte of 1 returns without answering or clearing, so the command stays pending
         ' and is read again on every pass. Only type 2 is decoded and answered.
-        If FCMDData(0) = 1 Then
+        If FCMDData(0) = eCmd.Sys Then
             Exit Sub
 
-        ElseIf FCMDData(0) = 2 Then
+        ElseIf FCMDData(0) = eCmd.Axis Then
             Select Case (FCMDData(1))
                 Case eAxis.Servo
                     Flag = FServo()

@@ -96,7 +96,7 @@ Public Class cTCP
                             If (rLen < iRespLen) Then
                                 If tmpRData(0) = &H0 Then
                                     While Server.Available < iRespLen - rLen
-                                        If (Now.Ticks - start_time) / 10000 > 10 Then
+                                        If (Now.Ticks - start_time) / TimeSpan.TicksPerMillisecond > 10 Then
                                             bIsWaitCnt = True
                                             Exit While
                                         End If
@@ -143,7 +143,7 @@ Public Class cTCP
                             Exit Do
                         End If
                     Else
-                        If (Now.Ticks - start_time) / 10000 > 5000 Then
+                        If (Now.Ticks - start_time) / TimeSpan.TicksPerMillisecond > 5000 Then
                             bResp = False
                             Exit Do
                         End If

@@ -622,17 +622,17 @@ Public Class cCtrlSys
 
     Public Function FSoftLimit() As Boolean
 
-        Dim i As Integer
-        Dim y As Integer
+        Dim MData As Integer
+        Dim PData As Integer
 
         FCMDType = FCMDData(2)
         FAxis = FCMDData(3)
         ' The word at +4 is passed before the word at +0.
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.SM + 4, 4)
-        y = BitConverter.ToInt32(FRData, 0)
+        PData = BitConverter.ToInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.SM + 0, 4)
-        i = BitConverter.ToInt32(FRData, 0)
-        Return oAxisCtrl(FCtrlSysInd).SetSoftLimit(GetAxisInd(FAxis), y, i, oAxisCtrl(FCtrlSysInd).Resp)
+        MData = BitConverter.ToInt32(FRData, 0)
+        Return oAxisCtrl(FCtrlSysInd).SetSoftLimit(GetAxisInd(FAxis), PData, MData, oAxisCtrl(FCtrlSysInd).Resp)
 
     End Function
 
@@ -679,10 +679,10 @@ Public Class cCtrlSys
     Public Function FTC() As Boolean
 
         Dim Pos As Int32
-        Dim v As UInt32
-        Dim a As UInt32
-        Dim D As UInt32
-        Dim dwLDV As UInt32
+        Dim SV As UInt32
+        Dim DV As UInt32
+        Dim AC As UInt32
+        Dim DC As UInt32
 
         FCMDType = FCMDData(2)
         FAxis = FCMDData(3)
@@ -690,29 +690,27 @@ Public Class cCtrlSys
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.TP, 4)
         Pos = BitConverter.ToInt32(FRData, 0)
 
-        ' The fields are passed in the order SV, DV, AC, DC into the v, a, D, dwLDV arguments,
-        ' whatever the variable names suggest.
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.SV, 4)
-        v = BitConverter.ToUInt32(FRData, 0)
+        SV = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.DV, 4)
-        a = BitConverter.ToUInt32(FRData, 0)
+        DV = BitConverter.ToUInt32(FRData, 0)
 
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.AC, 4)
-        D = BitConverter.ToUInt32(FRData, 0)
+        AC = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.DC, 4)
-        dwLDV = BitConverter.ToUInt32(FRData, 0)
+        DC = BitConverter.ToUInt32(FRData, 0)
 
-        Return oAxisCtrl(FCtrlSysInd).MoveTC(GetAxisInd(FAxis), FCMDType, Pos, v, a, D, dwLDV, oAxisCtrl(FCtrlSysInd).Resp)
+        Return oAxisCtrl(FCtrlSysInd).MoveTC(GetAxisInd(FAxis), FCMDType, Pos, SV, DV, AC, DC, oAxisCtrl(FCtrlSysInd).Resp)
 
     End Function
 
     Public Function FSC() As Boolean
 
         Dim Pos As Int32
-        Dim v As UInt32
-        Dim a As UInt32
-        Dim D As UInt32
-        Dim dwLDV As UInt32
+        Dim SV As UInt32
+        Dim DV As UInt32
+        Dim AC As UInt32
+        Dim DC As UInt32
         Dim JK As UInt32
         Dim DJ As UInt32
 
@@ -723,32 +721,32 @@ Public Class cCtrlSys
         Pos = BitConverter.ToInt32(FRData, 0)
 
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.SV, 4)
-        v = BitConverter.ToUInt32(FRData, 0)
+        SV = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.DV, 4)
-        a = BitConverter.ToUInt32(FRData, 0)
+        DV = BitConverter.ToUInt32(FRData, 0)
 
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.AC, 4)
-        D = BitConverter.ToUInt32(FRData, 0)
+        AC = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.DC, 4)
-        dwLDV = BitConverter.ToUInt32(FRData, 0)
+        DC = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.JK, 4)
         JK = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.DJ, 4)
         DJ = BitConverter.ToUInt32(FRData, 0)
 
-        Return oAxisCtrl(FCtrlSysInd).MoveSC(GetAxisInd(FAxis), FCMDType, Pos, v, a, D, dwLDV, JK, DJ, oAxisCtrl(FCtrlSysInd).Resp)
+        Return oAxisCtrl(FCtrlSysInd).MoveSC(GetAxisInd(FAxis), FCMDType, Pos, SV, DV, AC, DC, JK, DJ, oAxisCtrl(FCtrlSysInd).Resp)
 
     End Function
 
 
     Public Function FMove2Line() As Boolean
-        Dim v As UInt32
-        Dim a As UInt32
-        Dim D As UInt32
+        Dim SV As UInt32
+        Dim DV As UInt32
+        Dim AC As UInt32
         Dim sP1 As Int32
         Dim sP2 As Int32
 
-        Dim dwLDV As UInt32
+        Dim DC As UInt32
         Dim JK As UInt32
         Dim DJ As UInt32
 
@@ -770,13 +768,13 @@ Public Class cCtrlSys
         sP2 = BitConverter.ToInt32(FRData, 0)
 
         cSMem._Read(FRData, FACInd * offset_Ctrl + InpAxis1 * offset_Axis + AxisDataInd.SV, 4)
-        v = BitConverter.ToUInt32(FRData, 0)
+        SV = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + InpAxis1 * offset_Axis + AxisDataInd.DV, 4)
-        a = BitConverter.ToUInt32(FRData, 0)
+        DV = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + InpAxis1 * offset_Axis + AxisDataInd.AC, 4)
-        D = BitConverter.ToUInt32(FRData, 0)
+        AC = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + InpAxis1 * offset_Axis + AxisDataInd.DC, 4)
-        dwLDV = BitConverter.ToUInt32(FRData, 0)
+        DC = BitConverter.ToUInt32(FRData, 0)
 
         ' Jerk values are read only when SelectData is 1; otherwise JK and DJ go out as 0.
         If SelectData = 1 Then
@@ -786,24 +784,24 @@ Public Class cCtrlSys
             DJ = BitConverter.ToUInt32(FRData, 0)
         End If
 
-        Return oAxisCtrl(FCtrlSysInd).Move2Line(GetAxisInd(InpAxis1), GetAxisInd(InpAxis2), SelectData, Type, sP1, sP2, v, a, D, dwLDV, JK, DJ, oAxisCtrl(FCtrlSysInd).Resp)
+        Return oAxisCtrl(FCtrlSysInd).Move2Line(GetAxisInd(InpAxis1), GetAxisInd(InpAxis2), SelectData, Type, sP1, sP2, SV, DV, AC, DC, JK, DJ, oAxisCtrl(FCtrlSysInd).Resp)
 
     End Function
 
 
     Public Function FSearchHome() As Boolean
 
-        Dim v As UInt32
-        Dim a As UInt32
-        Dim D As UInt32
+        Dim SV As UInt32
+        Dim DV As UInt32
+        Dim AC As UInt32
+        Dim DC As UInt32
         Dim LDV As UInt32
-        Dim dwLDV As UInt32
         Dim Offset As Int32
 
         Dim HomeConfig1 As UShort
         Dim HomeConfig2 As UShort
-        Dim HomeConfig3 As UShort
-        Dim HomeConfig4 As UShort
+        Dim HomeFilter As UShort
+        Dim HomeWR2 As UShort
 
         FCMDType = FCMDData(2)
         FAxis = FCMDData(3)
@@ -811,41 +809,37 @@ Public Class cCtrlSys
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.TP, 4)
         Offset = BitConverter.ToInt32(FRData, 0)
 
-        ' For homing the SV field is passed as LDV and the DV field as v. The LDV field goes out
-        ' as dwLDV, and AC and DC as a and D.
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.SV, 4)
-        LDV = BitConverter.ToUInt32(FRData, 0)
+        SV = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.DV, 4)
-        v = BitConverter.ToUInt32(FRData, 0)
+        DV = BitConverter.ToUInt32(FRData, 0)
 
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.LDV, 4)
-        dwLDV = BitConverter.ToUInt32(FRData, 0)
+        LDV = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.AC, 4)
-        a = BitConverter.ToUInt32(FRData, 0)
+        AC = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.DC, 4)
-        D = BitConverter.ToUInt32(FRData, 0)
+        DC = BitConverter.ToUInt32(FRData, 0)
 
-        ' The four 2-byte words at HomeConfig +0, +2, +4 and +6 reach SearchHome in memory order;
-        ' only the variable names for the last two are swapped.
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.HomeConfig, 2)
         HomeConfig1 = BitConverter.ToUInt16(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.HomeConfig + 2, 2)
         HomeConfig2 = BitConverter.ToUInt16(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.HomeConfig + 4, 2)
-        HomeConfig4 = BitConverter.ToUInt16(FRData, 0)
+        HomeWR2 = BitConverter.ToUInt16(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.HomeConfig + 6, 2)
 
-        HomeConfig3 = BitConverter.ToUInt16(FRData, 0)
-        Return oAxisCtrl(FCtrlSysInd).SearchHome(GetAxisInd(FAxis), FCMDType, HomeConfig1, HomeConfig2, HomeConfig4, HomeConfig3, Offset, LDV, v, a, D, dwLDV, oAxisCtrl(FCtrlSysInd).Resp)
+        HomeFilter = BitConverter.ToUInt16(FRData, 0)
+        Return oAxisCtrl(FCtrlSysInd).SearchHome(GetAxisInd(FAxis), FCMDType, HomeConfig1, HomeConfig2, HomeWR2, HomeFilter, Offset, SV, DV, AC, DC, LDV, oAxisCtrl(FCtrlSysInd).Resp)
 
     End Function
 
 
     Public Function FVelocityMode() As Boolean
-        Dim v As UInt32
-        Dim a As UInt32
-        Dim D As UInt32
-        Dim dwLDV As UInt32
+        Dim SV As UInt32
+        Dim DV As UInt32
+        Dim AC As UInt32
+        Dim DC As UInt32
         Dim JK As UInt32
         Dim DJ As UInt32
 
@@ -860,13 +854,13 @@ Public Class cCtrlSys
         Type = CByte(FCMDData(2) \ 10)
         SelectData = CByte(FCMDData(2) Mod 10)
         cSMem._Read(FRData, FACInd * offset_Ctrl + InpAxis1 * offset_Axis + AxisDataInd.SV, 4)
-        v = BitConverter.ToUInt32(FRData, 0)
+        SV = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + InpAxis1 * offset_Axis + AxisDataInd.DV, 4)
-        a = BitConverter.ToUInt32(FRData, 0)
+        DV = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + InpAxis1 * offset_Axis + AxisDataInd.AC, 4)
-        D = BitConverter.ToUInt32(FRData, 0)
+        AC = BitConverter.ToUInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + InpAxis1 * offset_Axis + AxisDataInd.DC, 4)
-        dwLDV = BitConverter.ToUInt32(FRData, 0)
+        DC = BitConverter.ToUInt32(FRData, 0)
 
         If SelectData = 1 Then
             cSMem._Read(FRData, FACInd * offset_Ctrl + InpAxis1 * offset_Axis + AxisDataInd.JK, 4)
@@ -875,7 +869,7 @@ Public Class cCtrlSys
             DJ = BitConverter.ToUInt32(FRData, 0)
         End If
 
-        Return oAxisCtrl(FCtrlSysInd).VelocityMode(GetAxisInd(InpAxis1), SelectData, Type, v, a, D, dwLDV, JK, DJ, oAxisCtrl(FCtrlSysInd).Resp)
+        Return oAxisCtrl(FCtrlSysInd).VelocityMode(GetAxisInd(InpAxis1), SelectData, Type, SV, DV, AC, DC, JK, DJ, oAxisCtrl(FCtrlSysInd).Resp)
 
     End Function
 
@@ -926,31 +920,31 @@ Public Class cCtrlSys
 
     Public Function FTriggerConfig() As Boolean
 
-        Dim [iS] As Int32
-        Dim PIO As UInt16
-        Dim PIORev As UInt16
-        Dim sRT As Int32
-        Dim ePT As Int32
+        Dim TriggerPos As Int32
+        Dim TriggerMRm As UInt16
+        Dim TriggerPIO2 As UInt16
+        Dim TriggerStep As Int32
+        Dim TriggerNum As Int32
 
         FCMDType = FCMDData(2)
         FAxis = FCMDData(3)
 
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.TriggerPos, 4)
-        [iS] = BitConverter.ToInt32(FRData, 0)
+        TriggerPos = BitConverter.ToInt32(FRData, 0)
 
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.TriggerMRm, 2)
-        PIO = BitConverter.ToUInt16(FRData, 0)
+        TriggerMRm = BitConverter.ToUInt16(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.TriggerPIO2, 2)
-        PIORev = BitConverter.ToUInt16(FRData, 0)
+        TriggerPIO2 = BitConverter.ToUInt16(FRData, 0)
 
-        ' sRT sits 4 bytes before TriggerPos (offset 56) and ePT 12 bytes after it (offset 72), in
-        ' the gaps between the named fields.
+        ' TriggerStep sits 4 bytes before TriggerPos (offset 56) and TriggerNum 12 bytes after it
+        ' (offset 72), in the gaps between the named fields.
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.TriggerPos - 4, 4)
-        sRT = BitConverter.ToInt32(FRData, 0)
+        TriggerStep = BitConverter.ToInt32(FRData, 0)
         cSMem._Read(FRData, FACInd * offset_Ctrl + FAxisInd * offset_Axis + AxisDataInd.TriggerPos + 12, 4)
-        ePT = BitConverter.ToInt32(FRData, 0)
+        TriggerNum = BitConverter.ToInt32(FRData, 0)
 
-        Return oAxisCtrl(FCtrlSysInd).SetTriggerConfigMultiple(GetAxisInd(FAxis), FCMDType, [iS], PIO, PIORev, sRT, ePT, oAxisCtrl(FCtrlSysInd).Resp)
+        Return oAxisCtrl(FCtrlSysInd).SetTriggerConfigMultiple(GetAxisInd(FAxis), FCMDType, TriggerPos, TriggerMRm, TriggerPIO2, TriggerStep, TriggerNum, oAxisCtrl(FCtrlSysInd).Resp)
 
     End Function
 
@@ -1174,12 +1168,12 @@ Public Class cCtrlSys
             ' New timeout and retry values are pushed to every controller from this thread, then
             ' the flag is cleared.
             If ChangeTimeOut = True Then
-                Dim xxx As Integer
-                For xxx = 0 To (NumDevice - 1)
+                Dim j As Integer
+                For j = 0 To (NumDevice - 1)
 
 
-                    oAxisCtrl(xxx).TimeOut = TimeOut
-                    oAxisCtrl(xxx).iReTryMax = RetryCnt
+                    oAxisCtrl(j).TimeOut = TimeOut
+                    oAxisCtrl(j).iReTryMax = RetryCnt
 
                 Next
 

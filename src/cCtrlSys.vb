@@ -125,7 +125,7 @@ Public Class cCtrlSys
         PositionCMD = 4
         Encoder = 5
         AlarmClear = 6
-        DeviationConuterClear = 7
+        DeviationCounterClear = 7
 
         MoveTC = 50
         MoveSC = 51
@@ -150,11 +150,11 @@ Public Class cCtrlSys
         LMINV = 114   '0x72 
         AVTRI = 115
 
-        TiggerConfig = 116
+        TriggerConfig = 116
         TriggerClear = 117
 
         GetAxisSts = 200
-        Celar2Line = 201
+        Clear2Line = 201
         GetSingleAxisSts = 202
 
 
@@ -287,7 +287,7 @@ Public Class cCtrlSys
     Private FAxisInd As Byte
     Private FAxis As Byte
 
-    Public Function FSartSys() As Boolean
+    Public Function FStartSys() As Boolean
         Return True
     End Function
     Public Function FStopSys() As Boolean
@@ -342,7 +342,7 @@ Public Class cCtrlSys
     End Function
 
 
-    Public Function FGetAxisSts2(ByVal CI As Byte) As Boolean
+    Public Function FPollAxisSts(ByVal CI As Byte) As Boolean
         Dim ttData(114) As Byte
         Dim Flag As Boolean = False
         Dim SendData(111) As Byte
@@ -401,7 +401,7 @@ Public Class cCtrlSys
 
         End If
 
-        FGetAxisSts2 = Flag
+        FPollAxisSts = Flag
     End Function
     Public Function FGetAxisSts() As Boolean
         Dim ttData(114) As Byte
@@ -668,7 +668,7 @@ Public Class cCtrlSys
 
     End Function
 
-    Public Function FDeviationConuterClear() As Boolean
+    Public Function FDeviationCounterClear() As Boolean
 
         FCMDType = FCMDData(2)
         FAxis = FCMDData(3)
@@ -998,7 +998,7 @@ Public Class cCtrlSys
             Select Case (FCMDData(1))
 
                 Case eSys.StartSys
-                    Flag = (FSartSys())
+                    Flag = (FStartSys())
                 Case eSys.StopSys
                     Flag = FStopSys()
                 Case eSys.SetIP
@@ -1096,8 +1096,8 @@ Public Class cCtrlSys
                     Flag = FEnc()
                 Case eAxis.AlarmClear
                     Flag = FAlarmRest()
-                Case eAxis.DeviationConuterClear
-                    Flag = FDeviationConuterClear()
+                Case eAxis.DeviationCounterClear
+                    Flag = FDeviationCounterClear()
                 Case eAxis.MoveTC
                     Flag = FTC()
                 Case eAxis.MoveSC
@@ -1116,14 +1116,14 @@ Public Class cCtrlSys
                     Flag = FWR2()
                 Case eAxis.DPMD, eAxis.DPL, eAxis.DIRL, eAxis.DPINV, eAxis.PIMD, eAxis.PIL, eAxis.PIINV, eAxis.LMINV, eAxis.AVTRI
                     Flag = FWR3()
-                Case eAxis.TiggerConfig
+                Case eAxis.TriggerConfig
                     Flag = FTriggerConfig()
                 Case eAxis.TriggerClear
                     Flag = FTriggerClear()
 
                 Case eAxis.GetAxisSts
                     Flag = FGetAxisSts()
-                Case eAxis.Celar2Line
+                Case eAxis.Clear2Line
                     Flag = FClear2Line()
                 Case eAxis.GetSingleAxisSts
                     Flag = FGetSingleAxisSts()
@@ -1272,7 +1272,7 @@ Public Class cCtrlSys
                     ' Status is polled on every tenth pass for each connected controller.
                     CIPolling(i) += 1
                     If CIPolling(i) >= 10 Then
-                        FGetAxisSts2(i)
+                        FPollAxisSts(i)
                         CIPolling(i) = 0
                         Continue For
 

@@ -70,7 +70,7 @@ Public Class cTCP
         For i = 0 To (sfound.Length - 1)
             msend(i) = Val("&h" + sfound(i))
         Next
-        msend(msend.Length - 1) = GetCRC(msend, msend.Length - 1)
+        msend(msend.Length - 1) = GetCheckSum(msend, msend.Length - 1)
         iRespLen = RespLen + 1
         bResp = False
         Try
@@ -135,7 +135,7 @@ Public Class cTCP
                                 Array.Copy(tmpRData, byReadData, tmpRData.Length)
                             End If
 
-                            If byReadData(byReadData.Length - 1) = GetCRC(byReadData, byReadData.Length - 1) Then
+                            If byReadData(byReadData.Length - 1) = GetCheckSum(byReadData, byReadData.Length - 1) Then
                                 ReDim RespData(byReadData.Length - 2)
                                 Array.Copy(byReadData, RespData, byReadData.Length - 1)
                                 bResp = True
@@ -161,17 +161,17 @@ Public Class cTCP
         End Try
         Return False
     End Function
-    Private Function GetCRC(ByVal bData() As Byte, ByVal iLen As Integer) As Byte
-        Dim iCRC As Byte = 0
-        Dim iCRC_16 As Integer = 0
+    Private Function GetCheckSum(ByVal bData() As Byte, ByVal iLen As Integer) As Byte
+        Dim iSum As Byte = 0
+        Dim iSum_16 As Integer = 0
         Dim idx As Integer
         For idx = 0 To iLen - 1
-            iCRC_16 = iCRC
-            iCRC_16 = iCRC_16 + bData(idx)
-            If iCRC_16 >= &H100 Then iCRC_16 = iCRC_16 - &H100
-            iCRC = iCRC_16
+            iSum_16 = iSum
+            iSum_16 = iSum_16 + bData(idx)
+            If iSum_16 >= &H100 Then iSum_16 = iSum_16 - &H100
+            iSum = iSum_16
         Next
-        Return iCRC
+        Return iSum
     End Function
     Private Sub ClearBuffer()
         Dim rLen As Integer

@@ -32,14 +32,14 @@ Module ControllerStub
                 n = rStream.Read(buf, 0, buf.Length)
                 If n = 0 Then Exit Do
                 ' A long frame may arrive in parts: read on while the checksum fails and more comes.
-                While GetCRC(buf, n - 1) <> buf(n - 1)
+                While GetCheckSum(buf, n - 1) <> buf(n - 1)
                     Threading.Thread.Sleep(20)
                     If Not rStream.DataAvailable Then Exit While
                     n += rStream.Read(buf, n, buf.Length - n)
                 End While
                 Dim frame(n - 1) As Byte
                 Array.Copy(buf, frame, n)
-                If GetCRC(frame, n - 1) <> frame(n - 1) Then
+                If GetCheckSum(frame, n - 1) <> frame(n - 1) Then
                     Console.WriteLine(BitConverter.ToString(frame).ToLower() & " checksum error")
                     Continue Do
                 End If
@@ -98,14 +98,14 @@ Module ControllerStub
                 data.AddRange(New Byte(63) {})
         End Select
         data.InsertRange(0, New Byte() {0, 0})
-        data.Add(GetCRC(data.ToArray(), data.Count))
+        data.Add(GetCheckSum(data.ToArray(), data.Count))
         Return data.ToArray()
     End Function
 
     ''' <summary>
     ''' The low byte of the sum of the first iLen bytes.
     ''' </summary>
-    Private Function GetCRC(ByVal bData() As Byte, ByVal iLen As Integer) As Byte
+    Private Function GetCheckSum(ByVal bData() As Byte, ByVal iLen As Integer) As Byte
         Dim iSum As Integer = 0
         For i As Integer = 0 To iLen - 1
             iSum += bData(i)
